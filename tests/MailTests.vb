@@ -41,7 +41,6 @@ End Module
 ''' </summary>
 Public Class MailSession
     Public AppLoc As String
-    Public Port As Integer
     Public Replies As New List(Of String)
     Public StatsDuring As String
     Public StatsAfter As String
@@ -51,7 +50,7 @@ Public Class MailSession
         Directory.CreateDirectory(AppLoc & "Outbox")
         Dim Free As New TcpListener(IPAddress.Loopback, 0)
         Free.Start()
-        Port = CType(Free.LocalEndpoint, IPEndPoint).Port
+        Dim Port As Integer = CType(Free.LocalEndpoint, IPEndPoint).Port
         Free.Stop()
         Dim Key As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\\Torrolio\\SMTPForward")
         Key.SetValue("ListenIP", "127.0.0.1")
