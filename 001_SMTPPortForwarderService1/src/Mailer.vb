@@ -28,6 +28,7 @@ Public Class Mailer
     End Sub
     Public Sub StopServer()
         Thread.Abort()
+        If Not (watcher Is Nothing) Then watcher.EnableRaisingEvents = False
     End Sub
     Public Sub StartMailing()
         Dim RegCheck As New SerialNumber.NET.RegChk("SOFTWARE\\Torrolio\\SMTPForward", "SMTP Port Forward", "LICENSE_KEY_PLACEHOLDER", "SPF1", 0)
@@ -42,36 +43,45 @@ Public Class Mailer
         ' A file that raises both Created and Changed reaches FileAdded twice. The second Move
         ' finds no source file, throws, and is only logged.
         AddHandler watcher.Changed, AddressOf FileAdded
+        ' SMTPProcessor gives each mail its .fm name by renaming its .tmp, which raises Renamed.
+        AddHandler watcher.Renamed, AddressOf FileAdded
         ' Events are enabled before existing files are moved, so files that arrive during the scan
-        ' are still picked up.
-        watcher.EnableRaisingEvents = True
-        ' MOVE EXISTING FILES TO QUEUE
-        files = Directory.GetFiles(AppLoc & "OutBox", "*.fm")
-        For Each _file In files
-            ' The last piece of the split is the bare file name. For example,
-            ' "C:\Relay\OutBox\a.fm" gives "a.fm".
-            Dim dotNetData As Object = Split(_file, "\")
-            File.Move(_file, QueueFolder & "\" & dotNetData(UBound(dotNetData)))
-        Next
+        ' are still picked up. FileAdded waits for the scan to end, so the two never take one file.
+        SyncLock Me
+            watcher.EnableRaisingEvents = True
+            ' MOVE EXISTING FILES TO QUEUE
+            files = Directory.GetFiles(AppLoc & "OutBox", "*.fm")
+            For Each _file In files
+                ' The last piece of the split is the bare file name. For example,
+                ' "C:\Relay\OutBox\a.fm" gives "a.fm".
+                Dim dotNetData As Object = Split(_file, "\")
+                Try
+                    File.Move(_file, QueueFolder & "\" & dotNetData(UBound(dotNetData)))
+                Catch ex As Exception
+                    wr.WriteStat2("Exception Occured Moving " & _file & ": " & ex.Message & vbCrLf)
+                End Try
+            Next
 
-        ' SEND ALL EMAILS IN QUEUE
-        files2 = Directory.GetFiles(AppLoc & "Queue", "*.fm")
-        For Each files_2 In files2
-            StartNewSender(files_2)
-        Next
-
+            ' SEND ALL EMAILS IN QUEUE
+            files2 = Directory.GetFiles(AppLoc & "Queue", "*.fm")
+            For Each files_2 In files2
+                StartNewSender(files_2)
+            Next
+        End SyncLock
 
     End Sub
     Public Sub FileAdded(ByVal source As Object, ByVal e As System.IO.FileSystemEventArgs)
         'this function will detect new files in the folder and starts a seperate thread for each unique file
-        Try
-            Dim dotNetData As Object = Split(e.FullPath, "\")
-            File.Move(e.FullPath, QueueFolder & "\" & dotNetData(UBound(dotNetData)))
-            File.Delete(e.FullPath)
-            StartNewSender(QueueFolder & "\" & dotNetData(UBound(dotNetData)))
-        Catch ex As Exception
-            wr.WriteStat2("Exception Occured In File Added: " & ex.Message & vbCrLf)
-        End Try
+        SyncLock Me
+            Try
+                Dim dotNetData As Object = Split(e.FullPath, "\")
+                File.Move(e.FullPath, QueueFolder & "\" & dotNetData(UBound(dotNetData)))
+                File.Delete(e.FullPath)
+                StartNewSender(QueueFolder & "\" & dotNetData(UBound(dotNetData)))
+            Catch ex As Exception
+                wr.WriteStat2("Exception Occured In File Added: " & ex.Message & vbCrLf)
+            End Try
+        End SyncLock
     End Sub
 
     Public Sub StartNewSender(ByVal FileName2 As String)
