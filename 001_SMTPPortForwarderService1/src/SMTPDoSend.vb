@@ -6,6 +6,8 @@ Public Class SMTPDoSend
     Dim networkstream As NetworkStream
     Dim _in As StreamReader
     Dim _out As StreamWriter
+    ''' <summary>True once the relay host has taken the message.</summary>
+    Public Sent As Boolean = False
     Sub New(ByVal _DomainIP, ByVal _DomainPort, ByVal _From, ByVal _Rcpt, ByVal _Msg)
         DomainIP = _DomainIP
         DomainPort = _DomainPort
@@ -32,7 +34,7 @@ Public Class SMTPDoSend
 
             ' Each step needs the standard SMTP reply, 250, or 354 for DATA. Any other code closes
             ' the socket without sending.
-            line = SendCommand("HELO")
+            line = SendCommand("HELO " & System.Net.Dns.GetHostName())
             If line <> "250" Then
                 _socket.Close()
                 Exit Sub
@@ -58,12 +60,14 @@ Public Class SMTPDoSend
                 _socket.Close()
                 Exit Sub
             End If
+            Sent = True
             ' The reply to quit is read but not checked.
             line = SendCommand("quit")
             _socket.Close()
             Exit Sub
         Catch ex As Exception
             ' An exception at any point in the session lands here, not only on connect.
+            If Not (_socket Is Nothing) Then _socket.Close()
             wr.WriteStat3("Could not connect to: " & DomainIP & ":" & DomainPort & vbCrLf & "   Exception occured: " & ex.Message & vbCrLf & "SOURCE: " & ex.Source & vbCrLf & "METHOD: " & ex.TargetSite.Attributes & vbCrLf & "OTHER INFO: " & ex.StackTrace)
         End Try
     End Sub

@@ -40,6 +40,7 @@ Friend Class SMTPSender
         Dim IP
         Dim Port
         Dim RI
+        Dim Sends As New Dictionary(Of Thread, SMTPDoSend)
 
         For RI = 0 To UBound(RecipList)
 
@@ -47,16 +48,14 @@ Friend Class SMTPSender
             IP = GetDomainIP(Domain)
             Port = GetDomainPort(Domain)
 
-            File.Delete(FileName & ".processing")
-
             If IP <> "" And Port <> "" Then
                 Try
                     Dim sender As SMTPDoSend
                     sender = New SMTPDoSend(IP, Port, _From, RecipList.GetValue(RI), MsgBody)
-                    ' Each recipient gets its own thread, and SendOut returns without waiting
-                    ' for any of them.
+                    ' Each recipient gets its own thread, and SendOut waits for all of them below.
                     Dim processorThread As New Thread(AddressOf sender.Send)
                     processorThread.Start()
+                    Sends.Add(processorThread, sender)
                 Catch exception As Exception
                     ' Exception occurred while trying to start thread
                     WF.WriteStat3("ERROR OCCURRED BEFORE STARTING THREAD: " + exception.Message + vbCrLf + "SOURCE: " + exception.Source + vbCrLf + "METHOD: " + CInt(exception.TargetSite.Attributes).ToString + vbCrLf + "OTHER INFO: " + exception.StackTrace)
@@ -64,6 +63,14 @@ Friend Class SMTPSender
             End If
 
         Next
+
+        ' The file is kept, as .processing, unless every send that was started got its mail taken.
+        Dim Delivered As Boolean = True
+        For Each S As KeyValuePair(Of Thread, SMTPDoSend) In Sends
+            S.Key.Join()
+            Delivered = Delivered And S.Value.Sent
+        Next
+        If Delivered Then File.Delete(FileName & ".processing")
 
     End Sub
 
