@@ -22,6 +22,33 @@ Module Settings
         Return AppLoc
     End Function
 
+    ''' <summary>Points ListenIP and ListenPort at a free port on 127.0.0.1 and returns the port.</summary>
+    Public Function NewListenPort() As Integer
+        Dim Free As New TcpListener(IPAddress.Loopback, 0)
+        Free.Start()
+        Dim Port As Integer = CType(Free.LocalEndpoint, IPEndPoint).Port
+        Free.Stop()
+        Dim Key As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\\Torrolio\\SMTPForward")
+        Key.SetValue("ListenIP", "127.0.0.1")
+        Key.SetValue("ListenPort", Port.ToString())
+        Return Port
+    End Function
+
+    ''' <summary>Waits until each session has taken itself off the count in stats.dat, and returns the count.</summary>
+    Public Function StatsOnceEnded(ByVal AppLoc As String) As String
+        Dim Stats As String = ""
+        Dim Waited As Integer
+        Do
+            Threading.Thread.Sleep(100)
+            Waited += 1
+            Try
+                Stats = File.ReadAllText(AppLoc & "stats.dat")
+            Catch ex As IOException
+            End Try
+        Loop Until Stats = "0" Or Waited = 100
+        Return Stats
+    End Function
+
     ''' <summary>Runs a program from the test's output folder and returns it once it has ended.</summary>
     Public Function RunHere(ByVal Program As String, ByVal Args As String) As Process
         Dim Info As New ProcessStartInfo(Program, Args)
@@ -48,14 +75,8 @@ Public Class MailSession
     Public Sub New()
         AppLoc = NewAppLoc()
         Directory.CreateDirectory(AppLoc & "Outbox")
-        Dim Free As New TcpListener(IPAddress.Loopback, 0)
-        Free.Start()
-        Dim Port As Integer = CType(Free.LocalEndpoint, IPEndPoint).Port
-        Free.Stop()
-        Dim Key As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\\Torrolio\\SMTPForward")
-        Key.SetValue("ListenIP", "127.0.0.1")
-        Key.SetValue("ListenPort", Port.ToString())
-        Key = Registry.LocalMachine.CreateSubKey("Software\\Torrolio\\SMTPForward\\Domains\\example.com")
+        Dim Port As Integer = NewListenPort()
+        Dim Key As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\\Torrolio\\SMTPForward\\Domains\\example.com")
         Key.SetValue("IP", "127.0.0.1")
         Key.SetValue("Port", "2526")
 
@@ -68,26 +89,18 @@ Public Class MailSession
             Writer.NewLine = vbCrLf
             Replies.Add(Reader.ReadLine())
             StatsDuring = File.ReadAllText(AppLoc & "stats.dat")
-            For Each Line As String In New String() {"HELO client", "MAIL FROM:<old@sender.com>", "RSET", "MAIL FROM:<me@sender.com>", "RCPT TO:<you@example.com>", "RCPT TO: <them@nowhere.org>", "DATA", "Hello there" & vbCrLf & "Second line" & vbCrLf & ".", "VRFY you", "QUIT"}
+            For Each Line As String In New String() {"HELO client", "MAIL FROM:<old@sender.com>", "RSET", "MAIL FROM:<me@sender.com>", "RCPT TO:<you@example.com>", "RCPT TO: <them@nowhere.org>", "DATA", "Hello there" & vbCrLf & "Second line" & vbCrLf & ".", "MAIL FROM:<me@sender.com>", "RCPT TO:<them@example.com>", "DATA", "Again" & vbCrLf & ".", "VRFY you", "QUIT"}
                 Writer.WriteLine(Line)
                 Replies.Add(Reader.ReadLine())
             Next
         End Using
-        ' The session has ended when its Finally has taken it off the count.
-        Dim Waited As Integer
-        Do
-            Threading.Thread.Sleep(100)
-            Waited += 1
-            Try
-                StatsAfter = File.ReadAllText(AppLoc & "stats.dat")
-            Catch ex As IOException
-            End Try
-        Loop Until StatsAfter = "0" Or Waited = 100
+        StatsAfter = StatsOnceEnded(AppLoc)
         Server1.StopServer()
     End Sub
 
-    Public Function Queued() As String
-        Return Directory.GetFiles(AppLoc & "Outbox", "*.fm").Single()
+    ''' <summary>The queued file of the message whose end drew the given reply.</summary>
+    Public Function Queued(Optional ByVal Reply As Integer = 8) As String
+        Return AppLoc & "Outbox/" & Replies(Reply).Split(" "c).Last() & ".fm"
     End Function
 End Class
 
@@ -102,11 +115,13 @@ Public Class MailTests
     <Fact>
     Public Sub TakesMailAndWritesItToTheOutBox()
         Dim Codes = Session.Replies.Select(Function(R) Left(R, 3)).ToArray()
-        Assert.Equal(New String() {"220", "250", "250", "250", "250", "250", "250", "354", "250", "500", "221"}, Codes)
+        Assert.Equal(New String() {"220", "250", "250", "250", "250", "250", "250", "354", "250", "250", "250", "354", "250", "500", "221"}, Codes)
         Assert.Equal("1", Session.StatsDuring)
         Assert.Equal("0", Session.StatsAfter)
         ' RSET dropped the first sender; the .tmp was renamed when the data ended.
         Assert.Equal(New String() {"MAIL FROM:<me@sender.com>", "RCPT TO:<you@example.com>", "RCPT TO: <them@nowhere.org>", "<!--MESSAGE-->", "Hello there", "Second line"}, File.ReadAllLines(Session.Queued()))
+        ' A second message in the same session gets a file of its own.
+        Assert.Equal(New String() {"MAIL FROM:<me@sender.com>", "RCPT TO:<them@example.com>", "<!--MESSAGE-->", "Again"}, File.ReadAllLines(Session.Queued(12)))
         Assert.Empty(Directory.GetFiles(Session.AppLoc & "Outbox", "*.tmp"))
         Dim Log As String = File.ReadAllText(Session.AppLoc & "LOGFILE.TXT")
         Assert.Contains("] - CONNECTION FROM 127.0.0.1", Log)

@@ -83,6 +83,7 @@ Public Class SMTPProcessor
             reader.Close()
             networkStream.Close()
             _socket.Close()
+            If Not (_outputStream Is Nothing) Then _outputStream.Close()
             IO.File.Delete(_mailFolder + _messageID.ToString + ".tmp")
             'Disconnecting 1 User
             FileWrite = New System.IO.FileStream(AppLoc & "stats.dat", IO.FileMode.Open)
@@ -127,13 +128,21 @@ Public Class SMTPProcessor
             'Rename file to fm
             Dim fi As FileInfo = New FileInfo(_mailFolder + _messageID.ToString + ".tmp")
             fi.MoveTo(_mailFolder + _messageID.ToString + ".fm")
+            'A further message in this session goes to a new file
+            _messageID = Guid.NewGuid()
+            _outputStream = File.CreateText(_mailFolder + _messageID.ToString + ".tmp")
 
         ElseIf _dataPartStarted Then
             'This covers all the DATA part before transaction
             _outputStream.WriteLine(clientMessage)
 
         ElseIf clientMessage.ToUpper.StartsWith("HELO ") Or clientMessage.ToUpper = "HELO" Then
-            objResponse = "250 HEY [" & IPAddress.Parse(CType(_socket.RemoteEndPoint, IPEndPoint).Address.ToString).ToString & "] - " & System.Net.Dns.GetHostByAddress(IPAddress.Parse(CType(_socket.RemoteEndPoint, IPEndPoint).Address.ToString).ToString()).HostName.ToString()
+            Try
+                objResponse = "250 HEY [" & IPAddress.Parse(CType(_socket.RemoteEndPoint, IPEndPoint).Address.ToString).ToString & "] - " & System.Net.Dns.GetHostByAddress(IPAddress.Parse(CType(_socket.RemoteEndPoint, IPEndPoint).Address.ToString).ToString()).HostName.ToString()
+            Catch ex As SocketException
+                'No reverse DNS entry for this client
+                objResponse = "250 HEY [" & IPAddress.Parse(CType(_socket.RemoteEndPoint, IPEndPoint).Address.ToString).ToString & "]"
+            End Try
             _outputStream = File.CreateText(_mailFolder + _messageID.ToString + ".tmp")
 
         ElseIf clientMessage.ToUpper = "QUIT" Then
