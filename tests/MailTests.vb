@@ -172,3 +172,37 @@ Public Class ServiceTests
         Assert.False(Directory.Exists(AppLoc & "OUTBOX"))
     End Sub
 End Class
+
+Public Class ServerTests
+    <Fact>
+    Public Sub CountsSessionsPastNineAndBackToNoneWhenTheyCloseAtOnce()
+        Dim AppLoc As String = NewAppLoc()
+        Directory.CreateDirectory(AppLoc & "Outbox")
+        Dim Port As Integer = NewListenPort()
+        Dim Server1 As New Server(IPAddress.Any, 25)
+        Server1.StartServer()
+        Dim Clients As New List(Of TcpClient)
+        For I As Integer = 1 To 11
+            Clients.Add(New TcpClient("127.0.0.1", Port))
+            ' The greeting comes once the session is counted.
+            Dim Greeting As String = New StreamReader(Clients.Last().GetStream()).ReadLine()
+        Next
+        Assert.Equal("11", File.ReadAllText(AppLoc & "stats.dat"))
+        For Each Client As TcpClient In Clients
+            Client.Close()
+        Next
+        Assert.Equal("0", StatsOnceEnded(AppLoc))
+        Server1.StopServer()
+    End Sub
+
+    <Fact>
+    Public Sub StartServerFailsWhenThePortIsTaken()
+        NewAppLoc()
+        Dim Taken As New TcpListener(IPAddress.Loopback, 0)
+        Taken.Start()
+        Registry.LocalMachine.CreateSubKey("Software\\Torrolio\\SMTPForward").SetValue("ListenPort", CType(Taken.LocalEndpoint, IPEndPoint).Port.ToString())
+        Dim Server1 As New Server(IPAddress.Any, 25)
+        Assert.ThrowsAny(Of SocketException)(Sub() Server1.StartServer())
+        Taken.Stop()
+    End Sub
+End Class

@@ -166,6 +166,8 @@ Public Class Server
     Private _serverAddress As System.Net.IPAddress
     Private _tcpListener As TcpListener
     Public Shared ThreadCount As Integer = 0
+    ''' <summary>Held while stats.dat is read and written back, here and in SMTPProcessor.</summary>
+    Public Shared StatsLock As New Object
     Dim UsersConnected As Integer
     Dim MaxThreads As Integer = 1
     ''' <summary>
@@ -199,7 +201,7 @@ Public Class Server
             Dim OReg As Microsoft.Win32.RegistryKey = NetReg.OpenSubKey("Software\\Torrolio\\SMTPForward")
 
             ' Uses ListenIP "ANY" and ListenPort "25" when the values are absent. Any
-            ' exception in this block is swallowed, so the listener stays unstarted.
+            ' exception in this block is thrown on, so the service fails to start.
             Dim LIP As Object = OReg.GetValue("ListenIP", "ANY")
             Dim LPT As Object = OReg.GetValue("ListenPort", "25")
 
@@ -215,7 +217,7 @@ Public Class Server
             Thread.Start()
 
         Catch exp As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -245,25 +247,26 @@ Public Class Server
                     Dim processorThread As New System.Threading.Thread(AddressOf processor.Process)
 
                     UsersConnected = UsersConnected + 1
-                    Dim FS
-                    FS = New FileStream(AppLoc & "stats.dat", FileMode.Open)
-                    ' Only the first byte is read. For example, a stored "4" is byte 52, which
-                    ' parses to 4 and is written back as "5".
-                    TTita = FS.ReadByte
-                    FS.Close()
-                    FS = Nothing
+                    SyncLock StatsLock
+                        Dim FS
+                        FS = New FileStream(AppLoc & "stats.dat", FileMode.Open)
+                        ' The whole count is read. For example, a stored "9" is written back as "10".
+                        TTita = New StreamReader(CType(FS, FileStream)).ReadToEnd
+                        FS.Close()
+                        FS = Nothing
 
-                    Dim Ti As String = Chr(TTita)
-                    RESPS = CInt(Ti)
-                    RESPS = RESPS + 1
-                    GR1 = RESPS
+                        Dim Ti As String = TTita
+                        RESPS = CInt(Ti)
+                        RESPS = RESPS + 1
+                        GR1 = RESPS
 
 
-                    Dim IPAddress As Object = AppLoc & "stats.dat"
-                    FS = New FileStream(IPAddress, FileMode.Create)
-                    Dim StatBytes() As Byte = Encoding.ASCII.GetBytes(GR1)
-                    FS.Write(StatBytes, 0, StatBytes.Length)
-                    FS.Close()
+                        Dim IPAddress As Object = AppLoc & "stats.dat"
+                        FS = New FileStream(IPAddress, FileMode.Create)
+                        Dim StatBytes() As Byte = Encoding.ASCII.GetBytes(GR1)
+                        FS.Write(StatBytes, 0, StatBytes.Length)
+                        FS.Close()
+                    End SyncLock
 
                     UsersConnected = RESPS
                     processorThread.Start()

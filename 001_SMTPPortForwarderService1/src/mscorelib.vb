@@ -85,22 +85,24 @@ Public Class SMTPProcessor
             _socket.Close()
             If Not (_outputStream Is Nothing) Then _outputStream.Close()
             IO.File.Delete(_mailFolder + _messageID.ToString + ".tmp")
-            'Disconnecting 1 User
-            FileWrite = New System.IO.FileStream(AppLoc & "stats.dat", IO.FileMode.Open)
-            Dim RandomData As Object
-            RandomData = (FileWrite.ReadByte())
-            FileWrite.Close()
-            FileWrite = Nothing
-            Dim strUsersConnected As String = Chr(RandomData)
-            Dim intUsersConnected As Object
-            intUsersConnected = CInt(strUsersConnected)
-            intUsersConnected = intUsersConnected - 1
-            Message = intUsersConnected
-            SaveLocation = AppLoc & "stats.dat"
-            FileWrite = New FileStream(SaveLocation, FileMode.Create)
-            Dim MyByte1() As Byte = Encoding.ASCII.GetBytes(Message)
-            FileWrite.Write(MyByte1, 0, MyByte1.Length)
-            FileWrite.Close()
+            'Disconnecting 1 User, with the count locked as Server locks it
+            SyncLock Server.StatsLock
+                FileWrite = New System.IO.FileStream(AppLoc & "stats.dat", IO.FileMode.Open)
+                Dim RandomData As Object
+                RandomData = New StreamReader(FileWrite).ReadToEnd
+                FileWrite.Close()
+                FileWrite = Nothing
+                Dim strUsersConnected As String = RandomData
+                Dim intUsersConnected As Object
+                intUsersConnected = CInt(strUsersConnected)
+                intUsersConnected = intUsersConnected - 1
+                Message = intUsersConnected
+                SaveLocation = AppLoc & "stats.dat"
+                FileWrite = New FileStream(SaveLocation, FileMode.Create)
+                Dim MyByte1() As Byte = Encoding.ASCII.GetBytes(Message)
+                FileWrite.Write(MyByte1, 0, MyByte1.Length)
+                FileWrite.Close()
+            End SyncLock
 
             'SO Long and thanks for tha fish
             Finalize()
