@@ -143,7 +143,7 @@ Public Class SMTPProcessor
                 objResponse = "250 HEY [" & IPAddress.Parse(CType(_socket.RemoteEndPoint, IPEndPoint).Address.ToString).ToString & "] - " & System.Net.Dns.GetHostByAddress(IPAddress.Parse(CType(_socket.RemoteEndPoint, IPEndPoint).Address.ToString).ToString()).HostName.ToString()
             Catch ex As SocketException
                 'No reverse DNS entry for this client
-                objResponse = "250 HEY [" & IPAddress.Parse(CType(_socket.RemoteEndPoint, IPEndPoint).Address.ToString).ToString & "]"
+                objResponse = "250 HEY [" & _IPAddress & "]"
             End Try
             _outputStream = File.CreateText(_mailFolder + _messageID.ToString + ".tmp")
 
