@@ -34,7 +34,7 @@ Public Class Mailer
         Dim RegCheck As New SerialNumber.NET.RegChk("SOFTWARE\\Torrolio\\SMTPForward", "SMTP Port Forward", "LICENSE_KEY_PLACEHOLDER", "SPF1", 0)
 
         ' RC results 100 and 101 log the error and end the whole process through End.
-        If RegCheck.RC() = 100 Or RegCheck.RC() = 101 Then wr.WriteStat("[ERROR 100]") : End
+        If RegCheck.RC() = 100 Or RegCheck.RC() = 101 Then wr.WriteLog("[ERROR 100]") : End
         watcher = New System.IO.FileSystemWatcher()
         watcher.Path = AppLoc & "OutBox"
         watcher.NotifyFilter = (System.IO.NotifyFilters.LastAccess Or System.IO.NotifyFilters.LastWrite Or System.IO.NotifyFilters.FileName Or System.IO.NotifyFilters.Attributes Or System.IO.NotifyFilters.Size Or System.IO.NotifyFilters.CreationTime)
@@ -58,7 +58,7 @@ Public Class Mailer
                 Try
                     File.Move(_file, QueueFolder & "\" & dotNetData(UBound(dotNetData)))
                 Catch ex As Exception
-                    wr.WriteStat2("Exception Occured Moving " & _file & ": " & ex.Message & vbCrLf)
+                    wr.WriteProcessLog("Exception Occured Moving " & _file & ": " & ex.Message & vbCrLf)
                 End Try
             Next
 
@@ -79,14 +79,14 @@ Public Class Mailer
                 File.Delete(e.FullPath)
                 StartNewSender(QueueFolder & "\" & dotNetData(UBound(dotNetData)))
             Catch ex As Exception
-                wr.WriteStat2("Exception Occured In File Added: " & ex.Message & vbCrLf)
+                wr.WriteProcessLog("Exception Occured In File Added: " & ex.Message & vbCrLf)
             End Try
         End SyncLock
     End Sub
 
     Public Sub StartNewSender(ByVal FileName2 As String)
         Dim RegCheck As New SerialNumber.NET.RegChk("SOFTWARE\\Torrolio\\SMTPForward", "SMTP Port Forward", "LICENSE_KEY_PLACEHOLDER", "SPF1", 0)
-        If RegCheck.RC() = 100 Or RegCheck.RC() = 101 Then wr.WriteStat("[ERROR 100]") : End
+        If RegCheck.RC() = 100 Or RegCheck.RC() = 101 Then wr.WriteLog("[ERROR 100]") : End
         Dim aa As New SMTPSender(FileName2)
         Dim hh As New System.Threading.Thread(AddressOf aa.SendOut)
 

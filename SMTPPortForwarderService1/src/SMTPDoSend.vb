@@ -19,7 +19,7 @@ Public Class SMTPDoSend
     Public Sub Send()
         Dim wr As New WriteFiles
         Dim RegCheck As New SerialNumber.NET.RegChk("SOFTWARE\\Torrolio\\SMTPForward", "SMTP Port Forward", "LICENSE_KEY_PLACEHOLDER", "SPF1", 0)
-        If RegCheck.RC() = 100 Or RegCheck.RC() = 101 Then wr.WriteStat("[ERROR 100]") : End
+        If RegCheck.RC() = 100 Or RegCheck.RC() = 101 Then wr.WriteLog("[ERROR 100]") : End
 
         Try
             _socket = New TcpClient(DomainIP, DomainPort)
@@ -68,7 +68,7 @@ Public Class SMTPDoSend
         Catch ex As Exception
             ' An exception at any point in the session lands here, not only on connect.
             If Not (_socket Is Nothing) Then _socket.Close()
-            wr.WriteStat3("Could not connect to: " & DomainIP & ":" & DomainPort & vbCrLf & "   Exception occured: " & ex.Message & vbCrLf & "SOURCE: " & ex.Source & vbCrLf & "METHOD: " & ex.TargetSite.Attributes & vbCrLf & "OTHER INFO: " & ex.StackTrace)
+            wr.WriteErrorLog("Could not connect to: " & DomainIP & ":" & DomainPort & vbCrLf & "   Exception occured: " & ex.Message & vbCrLf & "SOURCE: " & ex.Source & vbCrLf & "METHOD: " & ex.TargetSite.Attributes & vbCrLf & "OTHER INFO: " & ex.StackTrace)
         End Try
     End Sub
     Function SendCommand(ByVal cmd As String)

@@ -190,8 +190,7 @@ Public Class WriteFiles
     Dim Reg2 As RegistryKey = Reg1.OpenSubKey("Software\\Torrolio\\SMTPForward")
     Dim AppLoc As String = Reg2.GetValue("AppLoc")
 
-    Public Sub WriteStat(ByVal usersconnected As String)
-        Dim Message As String = usersconnected
+    Public Sub WriteLog(ByVal Message As String)
         Dim SaveLocation As Object = AppLoc & "LOGFILE.TXT"
         Dim FileWrite As New FileStream(SaveLocation, FileMode.Append)
         Dim MyByte() As Byte = Encoding.ASCII.GetBytes(Message)
@@ -199,20 +198,18 @@ Public Class WriteFiles
         FileWrite.Close()
     End Sub
 
-    Public Sub WriteStat2(ByVal usersconnected As String)
-        Dim Message As String = usersconnected & vbCrLf
+    Public Sub WriteProcessLog(ByVal Message As String)
         Dim SaveLocation As Object = AppLoc & "PROCESSLOG.TXT"
         Dim FileWrite As New FileStream(SaveLocation, FileMode.Append)
-        Dim MyByte() As Byte = Encoding.ASCII.GetBytes(Message)
+        Dim MyByte() As Byte = Encoding.ASCII.GetBytes(Message & vbCrLf)
         FileWrite.Write(MyByte, 0, MyByte.Length)
         FileWrite.Close()
     End Sub
 
-    Public Sub WriteStat3(ByVal usersconnected As String)
-        Dim Message As String = usersconnected & vbCrLf
+    Public Sub WriteErrorLog(ByVal Message As String)
         Dim SaveLocation As Object = AppLoc & "ERRORS.LOG"
         Dim FileWrite As New FileStream(SaveLocation, FileMode.Append)
-        Dim MyByte() As Byte = Encoding.ASCII.GetBytes(Message)
+        Dim MyByte() As Byte = Encoding.ASCII.GetBytes(Message & vbCrLf)
         FileWrite.Write(MyByte, 0, MyByte.Length)
         FileWrite.Close()
     End Sub

@@ -25,7 +25,7 @@ Friend Class SMTPSender
         ' A result code of 100 or 101 from the licence check stops delivery. End stops the
         ' whole process, not just this call.
         If Regv.RC = 100 Or Regv.RC = 101 Then
-            WF.WriteStat("[ERROR 100]")
+            WF.WriteLog("[ERROR 100]")
             End
         End If
 
@@ -58,7 +58,7 @@ Friend Class SMTPSender
                     Sends.Add(processorThread, sender)
                 Catch exception As Exception
                     ' Exception occurred while trying to start thread
-                    WF.WriteStat3("ERROR OCCURRED BEFORE STARTING THREAD: " + exception.Message + vbCrLf + "SOURCE: " + exception.Source + vbCrLf + "METHOD: " + CInt(exception.TargetSite.Attributes).ToString + vbCrLf + "OTHER INFO: " + exception.StackTrace)
+                    WF.WriteErrorLog("ERROR OCCURRED BEFORE STARTING THREAD: " + exception.Message + vbCrLf + "SOURCE: " + exception.Source + vbCrLf + "METHOD: " + CInt(exception.TargetSite.Attributes).ToString + vbCrLf + "OTHER INFO: " + exception.StackTrace)
                 End Try
             End If
 
