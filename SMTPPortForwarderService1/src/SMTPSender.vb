@@ -183,13 +183,11 @@ Public Class Server
         _serverAddress = serverAddress
         UsersConnected = 0
         Dim FS As FileStream
-        Dim Vss As Object = UsersConnected
         Dim StatBytes() As Byte
 
         ' Resets the connection count in stats.dat to "0" each time a Server is created.
-        Dim PathSS As Object = AppLoc & "stats.dat"
-        FS = New FileStream(PathSS, FileMode.Create)
-        StatBytes = Encoding.ASCII.GetBytes(Vss)
+        FS = New FileStream(AppLoc & "stats.dat", FileMode.Create)
+        StatBytes = Encoding.ASCII.GetBytes(UsersConnected)
         FS.Write(StatBytes, 0, StatBytes.Length)
         FS.Close()
 
@@ -231,9 +229,7 @@ Public Class Server
 
         Dim alerted As Object = False
         Dim ThreadSocket
-        Dim TTita
-        Dim RESPS
-        Dim GR1
+        Dim Sessions
 
         Try
 
@@ -248,27 +244,20 @@ Public Class Server
 
                     UsersConnected = UsersConnected + 1
                     SyncLock StatsLock
-                        Dim FS
+                        Dim FS As FileStream
                         FS = New FileStream(AppLoc & "stats.dat", FileMode.Open)
                         ' The whole count is read. For example, a stored "9" is written back as "10".
-                        TTita = New StreamReader(CType(FS, FileStream)).ReadToEnd
+                        Sessions = CInt(New StreamReader(FS).ReadToEnd) + 1
                         FS.Close()
                         FS = Nothing
 
-                        Dim Ti As String = TTita
-                        RESPS = CInt(Ti)
-                        RESPS = RESPS + 1
-                        GR1 = RESPS
-
-
-                        Dim IPAddress As Object = AppLoc & "stats.dat"
-                        FS = New FileStream(IPAddress, FileMode.Create)
-                        Dim StatBytes() As Byte = Encoding.ASCII.GetBytes(GR1)
+                        FS = New FileStream(AppLoc & "stats.dat", FileMode.Create)
+                        Dim StatBytes() As Byte = Encoding.ASCII.GetBytes(Sessions)
                         FS.Write(StatBytes, 0, StatBytes.Length)
                         FS.Close()
                     End SyncLock
 
-                    UsersConnected = RESPS
+                    UsersConnected = Sessions
                     processorThread.Start()
                     ThreadCount = ThreadCount + 1
                     alerted = True
