@@ -53,9 +53,9 @@ Friend Class SMTPSender
                     Dim sender As SMTPDoSend
                     sender = New SMTPDoSend(IP, Port, _From, RecipList.GetValue(RI), MsgBody)
                     ' Each recipient gets its own thread, and SendOut waits for all of them below.
-                    Dim processorThread As New Thread(AddressOf sender.Send)
-                    processorThread.Start()
-                    Sends.Add(processorThread, sender)
+                    Dim sendThread As New Thread(AddressOf sender.Send)
+                    sendThread.Start()
+                    Sends.Add(sendThread, sender)
                 Catch exception As Exception
                     ' Exception occurred while trying to start thread
                     WF.WriteErrorLog("ERROR OCCURRED BEFORE STARTING THREAD: " + exception.Message + vbCrLf + "SOURCE: " + exception.Source + vbCrLf + "METHOD: " + CInt(exception.TargetSite.Attributes).ToString + vbCrLf + "OTHER INFO: " + exception.StackTrace)
@@ -75,44 +75,37 @@ Friend Class SMTPSender
     End Sub
 
 
-    Public Function GetDomainPart(ByVal Dom)
-        Dim InCh As Object
-        InCh = InStr(Dom, "@")
-        Dim ZZ5 As Object
-        ZZ5 = Replace(Mid(Dom, InCh + 1, Len(Dom) - InCh), ">", "")
-        GetDomainPart = ZZ5
+    Public Function GetDomainPart(ByVal Address)
+        Dim AtSign As Object
+        AtSign = InStr(Address, "@")
+        GetDomainPart = Replace(Mid(Address, AtSign + 1, Len(Address) - AtSign), ">", "")
 
     End Function
 
     Public Function GetDomainIP(ByVal DomainName)
 
-        Dim Det
         Dim NetReg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
         ' Each domain has its own key under HKLM. An unknown domain gives "", and SendOut
         ' skips that recipient.
         Dim OReg As Microsoft.Win32.RegistryKey = NetReg.OpenSubKey("Software\\Torrolio\\SMTPForward\\Domains\\" & DomainName)
 
         If OReg Is Nothing Then
-            Det = ""
+            GetDomainIP = ""
         Else
-            Det = OReg.GetValue("IP")
+            GetDomainIP = OReg.GetValue("IP")
         End If
-
-        GetDomainIP = Det
 
     End Function
     Public Function GetDomainPort(ByVal DomainName)
 
-        Dim Det
         Dim NetReg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
         Dim OReg As Microsoft.Win32.RegistryKey = NetReg.OpenSubKey("Software\\Torrolio\\SMTPForward\\Domains\\" & DomainName)
 
         If OReg Is Nothing Then
-            Det = ""
+            GetDomainPort = ""
         Else
-            Det = OReg.GetValue("Port")
+            GetDomainPort = OReg.GetValue("Port")
         End If
-        GetDomainPort = Det
 
     End Function
 
@@ -121,26 +114,26 @@ Friend Class SMTPSender
     ''' "&lt;!--MESSAGE--&gt;" line. Everything after that marker is the body. All spaces are
     ''' removed from the addresses.
     ''' </summary>
-    Public Function GetRecipients(ByVal _F)
+    Public Function GetRecipients(ByVal MailFile)
 
         Dim ReturnArr(0)
         Dim NextLine
         Dim RecipChk As Object = True
         Dim FileRead As StreamReader
-        FileRead = File.OpenText(_F)
+        FileRead = File.OpenText(MailFile)
 
         'NEXT LINE SHOULD BE FROM
-        Dim RecpAr
+        Dim RecipCount
         _From = FileRead.ReadLine
         _From = Replace(Replace(_From, "MAIL FROM:", ""), " ", "")
-        RecpAr = 0
+        RecipCount = 0
         Do While RecipChk = True
             NextLine = FileRead.ReadLine()
             If NextLine <> "<!--MESSAGE-->" Then
                 ' The array starts with one slot and grows by one for each recipient.
                 ReDim Preserve ReturnArr(ReturnArr.GetUpperBound(0) + 1)
-                ReturnArr(RecpAr) = Replace(Replace(NextLine, "RCPT TO:", ""), " ", "")
-                RecpAr = RecpAr + 1
+                ReturnArr(RecipCount) = Replace(Replace(NextLine, "RCPT TO:", ""), " ", "")
+                RecipCount = RecipCount + 1
             Else
                 RecipChk = False
             End If
@@ -153,8 +146,8 @@ Friend Class SMTPSender
         GetRecipients = ReturnArr
 
     End Function
-    Public Sub New(ByVal _FileName1)
-        FileName = _FileName1
+    Public Sub New(ByVal _FileName)
+        FileName = _FileName
     End Sub
     Public Sub New()
     End Sub
