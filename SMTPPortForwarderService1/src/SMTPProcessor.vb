@@ -19,7 +19,7 @@ Public Class SMTPProcessor
 
     Public Sub New(ByVal socket As Socket)
         _socket = socket
-        _IPAddress = IPAddress.Parse(CType(_socket.RemoteEndPoint, IPEndPoint).Address.ToString).ToString
+        _IPAddress = CType(_socket.RemoteEndPoint, IPEndPoint).Address.ToString
     End Sub
 
     Public Sub Process()
@@ -88,11 +88,9 @@ Public Class SMTPProcessor
             'Disconnecting 1 User, with the count locked as Server locks it
             SyncLock Server.StatsLock
                 FileWrite = New System.IO.FileStream(AppLoc & "stats.dat", IO.FileMode.Open)
-                Dim RandomData As Object
-                RandomData = New StreamReader(FileWrite).ReadToEnd
+                Dim strUsersConnected As String = New StreamReader(FileWrite).ReadToEnd
                 FileWrite.Close()
                 FileWrite = Nothing
-                Dim strUsersConnected As String = RandomData
                 Dim intUsersConnected As Object
                 intUsersConnected = CInt(strUsersConnected)
                 intUsersConnected = intUsersConnected - 1
@@ -140,7 +138,7 @@ Public Class SMTPProcessor
 
         ElseIf clientMessage.ToUpper.StartsWith("HELO ") Or clientMessage.ToUpper = "HELO" Then
             Try
-                objResponse = "250 HEY [" & IPAddress.Parse(CType(_socket.RemoteEndPoint, IPEndPoint).Address.ToString).ToString & "] - " & System.Net.Dns.GetHostByAddress(IPAddress.Parse(CType(_socket.RemoteEndPoint, IPEndPoint).Address.ToString).ToString()).HostName.ToString()
+                objResponse = "250 HEY [" & _IPAddress & "] - " & System.Net.Dns.GetHostByAddress(_IPAddress).HostName
             Catch ex As SocketException
                 'No reverse DNS entry for this client
                 objResponse = "250 HEY [" & _IPAddress & "]"
@@ -174,8 +172,7 @@ Public Class SMTPProcessor
 
         End If
 
-        EvaluateCommand = objResponse
-        Return EvaluateCommand
+        Return objResponse
 
     End Function
 
