@@ -19,7 +19,7 @@ Public Class Mailer
     ''' "C:\Relay\" gives "C:\Relay\Queue".
     ''' </summary>
     Dim QueueFolder As String = AppLoc & "Queue"
-    Dim files, files2, files_2 As Object
+    Dim files, queuedFiles, queuedFile As Object
     Dim _file As String
     Dim wr As New WriteFiles
     Private watcher As FileSystemWatcher
@@ -54,18 +54,18 @@ Public Class Mailer
             For Each _file In files
                 ' The last piece of the split is the bare file name. For example,
                 ' "C:\Relay\OutBox\a.fm" gives "a.fm".
-                Dim dotNetData As Object = Split(_file, "\")
+                Dim PathParts As Object = Split(_file, "\")
                 Try
-                    File.Move(_file, QueueFolder & "\" & dotNetData(UBound(dotNetData)))
+                    File.Move(_file, QueueFolder & "\" & PathParts(UBound(PathParts)))
                 Catch ex As Exception
                     wr.WriteProcessLog("Exception Occured Moving " & _file & ": " & ex.Message & vbCrLf)
                 End Try
             Next
 
             ' SEND ALL EMAILS IN QUEUE
-            files2 = Directory.GetFiles(AppLoc & "Queue", "*.fm")
-            For Each files_2 In files2
-                StartNewSender(files_2)
+            queuedFiles = Directory.GetFiles(AppLoc & "Queue", "*.fm")
+            For Each queuedFile In queuedFiles
+                StartNewSender(queuedFile)
             Next
         End SyncLock
 
@@ -74,24 +74,24 @@ Public Class Mailer
         'this function will detect new files in the folder and starts a seperate thread for each unique file
         SyncLock Me
             Try
-                Dim dotNetData As Object = Split(e.FullPath, "\")
-                File.Move(e.FullPath, QueueFolder & "\" & dotNetData(UBound(dotNetData)))
+                Dim PathParts As Object = Split(e.FullPath, "\")
+                File.Move(e.FullPath, QueueFolder & "\" & PathParts(UBound(PathParts)))
                 File.Delete(e.FullPath)
-                StartNewSender(QueueFolder & "\" & dotNetData(UBound(dotNetData)))
+                StartNewSender(QueueFolder & "\" & PathParts(UBound(PathParts)))
             Catch ex As Exception
                 wr.WriteProcessLog("Exception Occured In File Added: " & ex.Message & vbCrLf)
             End Try
         End SyncLock
     End Sub
 
-    Public Sub StartNewSender(ByVal FileName2 As String)
+    Public Sub StartNewSender(ByVal FileName As String)
         Dim RegCheck As New SerialNumber.NET.RegChk("SOFTWARE\\Torrolio\\SMTPForward", "SMTP Port Forward", "LICENSE_KEY_PLACEHOLDER", "SPF1", 0)
         If RegCheck.RC() = 100 Or RegCheck.RC() = 101 Then wr.WriteLog("[ERROR 100]") : End
-        Dim aa As New SMTPSender(FileName2)
-        Dim hh As New System.Threading.Thread(AddressOf aa.SendOut)
+        Dim Sender As New SMTPSender(FileName)
+        Dim SenderThread As New System.Threading.Thread(AddressOf Sender.SendOut)
 
         ' Each file gets its own thread, with no limit on how many run at once.
-        hh.Start()
+        SenderThread.Start()
 
     End Sub
 
