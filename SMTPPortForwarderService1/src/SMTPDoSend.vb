@@ -81,8 +81,7 @@ Public Class SMTPDoSend
         End While
         ' Only the three-digit reply code is returned. For example, "250 OK" gives "250", and a
         ' closed connection gives "", which fails every check.
-        Dim Y = Left(Line, 3)
-        SendCommand = Y
+        SendCommand = Left(Line, 3)
     End Function
 
 End Class
