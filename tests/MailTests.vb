@@ -175,7 +175,7 @@ End Class
 
 Public Class ServerTests
     <Fact>
-    Public Sub CountsSessionsPastNineAndBackToNoneWhenTheyCloseAtOnce()
+    Public Sub CountsSessionsPastNineThatOpenAndCloseAtOnce()
         Dim AppLoc As String = NewAppLoc()
         Directory.CreateDirectory(AppLoc & "Outbox")
         Dim Port As Integer = NewListenPort()
@@ -184,8 +184,11 @@ Public Class ServerTests
         Dim Clients As New List(Of TcpClient)
         For I As Integer = 1 To 11
             Clients.Add(New TcpClient("127.0.0.1", Port))
-            ' The greeting comes once the session is counted.
-            Dim Greeting As String = New StreamReader(Clients.Last().GetStream()).ReadLine()
+        Next
+        ' A greeting comes once its session is counted. The sessions log at once.
+        For Each Client As TcpClient In Clients
+            Client.ReceiveTimeout = 10000
+            Assert.StartsWith("220 ", New StreamReader(Client.GetStream()).ReadLine())
         Next
         Assert.Equal("11", File.ReadAllText(AppLoc & "stats.dat"))
         For Each Client As TcpClient In Clients

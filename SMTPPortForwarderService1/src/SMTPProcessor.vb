@@ -16,6 +16,8 @@ Public Class SMTPProcessor
     Dim Reg2 As RegistryKey = Reg1.OpenSubKey("Software\\Torrolio\\SMTPForward")
     Dim AppLoc As String = Reg2.GetValue("AppLoc")
     Dim _mailFolder As Object = AppLoc & "Outbox\"
+    ''' <summary>Held while a session appends to LOGFILE.TXT, so sessions that log at once don't collide.</summary>
+    Public Shared LogLock As New Object
 
     Public Sub New(ByVal socket As Socket)
         _socket = socket
@@ -38,10 +40,12 @@ Public Class SMTPProcessor
         'Connection Occured Log
         Message = "[" & Date.Now & "] - CONNECTION FROM " & _IPAddress & vbCrLf
         SaveLocation = AppLoc & "LOGFILE.TXT"
-        FileWrite = New FileStream(SaveLocation, FileMode.Append)
         Dim MyByte() As Byte = Encoding.ASCII.GetBytes(Message)
-        FileWrite.Write(MyByte, 0, MyByte.Length)
-        FileWrite.Close()
+        SyncLock LogLock
+            FileWrite = New FileStream(SaveLocation, FileMode.Append)
+            FileWrite.Write(MyByte, 0, MyByte.Length)
+            FileWrite.Close()
+        End SyncLock
 
         Try
             'Welcome message
@@ -51,10 +55,12 @@ Public Class SMTPProcessor
 
             'Welcome message passed Log
             Message = "[" & Date.Now & "] - [" & _IPAddress & "] - " & "SENT WELCOME MSG" & vbCrLf
-            FileWrite = New FileStream(SaveLocation, FileMode.Append)
-            Dim MyByte1() As Byte = Encoding.ASCII.GetBytes(Message)
-            FileWrite.Write(MyByte1, 0, MyByte1.Length)
-            FileWrite.Close()
+            SyncLock LogLock
+                FileWrite = New FileStream(SaveLocation, FileMode.Append)
+                Dim MyByte1() As Byte = Encoding.ASCII.GetBytes(Message)
+                FileWrite.Write(MyByte1, 0, MyByte1.Length)
+                FileWrite.Close()
+            End SyncLock
 
             'PROCESS YA SHEIT
             While _quitRequested = False And _socket.Connected = True
@@ -64,19 +70,23 @@ Public Class SMTPProcessor
                     writer.WriteLine(strResponseMessage)
                     'Write to process log file
                     Message = "[" & Date.Now & "] - [" & _IPAddress & "] - " & "RECIEVED INPUT: " & strLine & vbCrLf & "[" & Date.Now & "] - " & "REPLIED: " & strResponseMessage & vbCrLf
-                    FileWrite = New FileStream(SaveLocation, FileMode.Append)
-                    Dim MyByte2() As Byte = Encoding.ASCII.GetBytes(Message)
-                    FileWrite.Write(MyByte2, 0, MyByte2.Length)
-                    FileWrite.Close()
+                    SyncLock LogLock
+                        FileWrite = New FileStream(SaveLocation, FileMode.Append)
+                        Dim MyByte2() As Byte = Encoding.ASCII.GetBytes(Message)
+                        FileWrite.Write(MyByte2, 0, MyByte2.Length)
+                        FileWrite.Close()
+                    End SyncLock
                 End If
             End While
         Catch ex As Exception
             'Catch errors
             Message = "An Exception occured: " & ex.ToString
-            FileWrite = New FileStream(SaveLocation, FileMode.Append)
-            MyByte = Encoding.ASCII.GetBytes(Message)
-            FileWrite.Write(MyByte, 0, MyByte.Length)
-            FileWrite.Close()
+            SyncLock LogLock
+                FileWrite = New FileStream(SaveLocation, FileMode.Append)
+                MyByte = Encoding.ASCII.GetBytes(Message)
+                FileWrite.Write(MyByte, 0, MyByte.Length)
+                FileWrite.Close()
+            End SyncLock
         Finally
             'Closing the connection and Deleting any incomplete mail files
             writer.Close()
